@@ -1,0 +1,13 @@
+namespace ClipCfgMan
+{
+    class ClipCfgManRestore
+    {
+        /// <summary>
+        /// Always reports failure and is not called from Main.
+        /// </summary>
+        static bool Restore()
+        {
+            return false;
+        }
+    }
+}
