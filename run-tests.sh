@@ -13,7 +13,7 @@ fi
 dotnet build Tools.sln -nologo -v q || exit 1
 
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-export MONO_IOMAP=all
+export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$(mktemp -d)
 passed=0
 failed=0
 for dll in tests/Tests/bin/Debug/net48/Tests.dll; do
