@@ -15,9 +15,10 @@ static class Program
             case "006": return LANNEVANConfigurationExample.Run(rest);
             case "010": return RENTADEXLoggingExample.Run(rest);
             case "011": return RENTADEXExample.Run(rest);
+            case "013": return RegistryServiceClientExample.Run(rest);
             case "007": return WUApiLibExample.Run(rest);
         }
-        Console.WriteLine("usage: Examples.exe 004|006|007|010|011 <arguments> (see README.md)");
+        Console.WriteLine("usage: Examples.exe 004|006|007|010|011|013 <arguments> (see README.md)");
         return 2;
     }
 }

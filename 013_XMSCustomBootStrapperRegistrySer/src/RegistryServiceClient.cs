@@ -1,3 +1,5 @@
+using XMSInstallerHost;
+
 namespace XMSCustomBootStrapper.RegistryService
 {
     [System.Diagnostics.DebuggerStepThroughAttribute()]
