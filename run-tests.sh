@@ -16,7 +16,7 @@ runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.ex
 export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$(mktemp -d)
 passed=0
 failed=0
-for dll in tests/Tests/bin/Debug/net48/Tests.dll; do
+for dll in tests/Tests/bin/Debug/net48/Tests.dll tests/VBTests/bin/Debug/net48/VBTests.dll; do
   out=$(xvfb-run -a mono "$runner" "$dll" 2>&1)
   echo "$out"
   summary=$(echo "$out" | grep -Eo 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' | tail -n 1)

@@ -329,7 +329,7 @@ Public Class ZipVehicleLogs
 
         For Each LogDir As String In LogDirs
             Console.WriteLine(LogDir)
-            Dim foldernames() As String = LogDir.Split("\"c)
+            Dim foldernames() As String = LogDir.Split("\"c, "/"c)
 
             If (foldernames.Length <> 0) Then
 
