@@ -185,10 +185,8 @@ namespace SatisfactionSurvey
                 {
                     Directory.CreateDirectory(ConfigPath);
                 }
-                // The path has a space before the backslash, so the file goes into a sub-folder
-                // named " " (a single space). Opening in append mode adds to the file rather than
-                // replacing it.
-                StreamWriter sw = new StreamWriter(ConfigPath + " \\LogSatisfactionSurvey.txt", true);
+                // Opening in append mode adds to the file rather than replacing it.
+                StreamWriter sw = new StreamWriter(ConfigPath + "LogSatisfactionSurvey.txt", true);
                 // DateTime.Today has no time part, so every entry carries midnight of the current
                 // day.
                 sw.WriteLine(DateTime.Today.ToString() + " : " + msg);
