@@ -52,7 +52,7 @@ Public Class ZipVehicleLogsTests
         Next
         Process.Start(New ProcessStartInfo("7z", "a -ms=off -sdel """ & logs & "/old.7z"" """ & logs & "/old/*""") With {.UseShellExecute = False, .RedirectStandardOutput = True}).WaitForExit()
         Directory.Delete(Path.Combine(logs, "old"))
-        Dim start As New ProcessStartInfo("mono", """" & GetType(CRegexMatching).Assembly.Location & """") With {.UseShellExecute = False, .WorkingDirectory = work}
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ZipVehicleLogs.exe") & """") With {.UseShellExecute = False, .WorkingDirectory = work}
         start.EnvironmentVariables("USERPROFILE") = Path.Combine(root, "user")
         start.EnvironmentVariables("Temp") = root
 
