@@ -4,12 +4,13 @@
 set -u
 cd "$(dirname "$0")"
 need=""
-for p in mono-complete xvfb xauth socat p7zip-full gcc; do
+for p in mono-complete xvfb xauth socat p7zip-full gcc openbox; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null || exit 1
 fi
+gcc -shared -fPIC -o stubs/PtyModemLines/libptymodemlines.so stubs/PtyModemLines/ptymodemlines.c -ldl || exit 1
 dotnet build Tools.sln -nologo -v q || exit 1
 
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
@@ -17,7 +18,7 @@ export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$(mktemp -d)
 passed=0
 failed=0
 for dll in tests/Tests/bin/Debug/net48/Tests.dll tests/VBTests/bin/Debug/net48/VBTests.dll; do
-  out=$(xvfb-run -a mono "$runner" "$dll" 2>&1)
+  out=$(LD_PRELOAD=$PWD/stubs/PtyModemLines/libptymodemlines.so xvfb-run -a mono "$runner" "$dll" 2>&1)
   echo "$out"
   summary=$(echo "$out" | grep -Eo 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' | tail -n 1)
   if [ -z "$summary" ]; then failed=$((failed + 1)); continue; fi
