@@ -1,5 +1,4 @@
 using System;
-using System.Bosch.VttClipCfgMan;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;

@@ -1,0 +1,43 @@
+namespace ClipCfgMan.Properties {
+    
+    
+    [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
+    [global::System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.10.0.0")]
+    internal sealed partial class Settings : global::System.Configuration.ApplicationSettingsBase {
+        
+        private static Settings defaultInstance = ((Settings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new Settings())));
+        
+        public static Settings Default {
+            get {
+                return defaultInstance;
+            }
+        }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("http://localhost:8734/ClipConfiguration/")]
+        public string RemoteServerUrl {
+            get {
+                return ((string)(this["RemoteServerUrl"]));
+            }
+        }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7")]
+        public int maxDaysBetweenSaves {
+            get {
+                return ((int)(this["maxDaysBetweenSaves"]));
+            }
+        }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("<?xml version=\"1.0\" encoding=\"utf-16\"?>\r\n<ArrayOfString xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\">\r\n  <string>Params;%allusersprofile%/ClipCfgMan/Params/*.xml</string>\r\n  <string>ParamsCompressed;%allusersprofile%/ClipCfgMan/Params/*.dat;C</string>\r\n</ArrayOfString>")]
+        public global::System.Collections.Specialized.StringCollection ParamsFiles {
+            get {
+                return ((global::System.Collections.Specialized.StringCollection)(this["ParamsFiles"]));
+            }
+        }
+    }
+}
