@@ -18,7 +18,7 @@ export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$(mktemp -d)
 passed=0
 failed=0
 for dll in tests/Tests/bin/Debug/net48/Tests.dll tests/VBTests/bin/Debug/net48/VBTests.dll; do
-  out=$(LD_PRELOAD=$PWD/stubs/PtyModemLines/libptymodemlines.so xvfb-run -a mono "$runner" "$dll" 2>&1)
+  out=$(LD_PRELOAD=$PWD/stubs/PtyModemLines/libptymodemlines.so xvfb-run -a mono "$runner" "$dll" -noshadow 2>&1)
   echo "$out"
   summary=$(echo "$out" | grep -Eo 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' | tail -n 1)
   if [ -z "$summary" ]; then failed=$((failed + 1)); continue; fi
