@@ -19,6 +19,7 @@ public class ClipCfgManTests : IDisposable
     private readonly string m_profile;
     private readonly string m_params;
     private Process m_server;
+    private int m_port;
 
     public ClipCfgManTests()
     {
@@ -50,8 +51,6 @@ public class ClipCfgManTests : IDisposable
         probe.Stop();
         return port;
     }
-
-    private int m_port;
 
     private void Configure(int port, int maxDays)
     {
