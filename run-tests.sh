@@ -11,7 +11,7 @@ if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null || exit 1
 fi
 gcc -shared -fPIC -o stubs/PtyModemLines/libptymodemlines.so stubs/PtyModemLines/ptymodemlines.c -ldl || exit 1
-dotnet build Tools.sln -nologo -v q || exit 1
+dotnet build Tools.slnx -nologo -v q || exit 1
 
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 export MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$(mktemp -d)
