@@ -127,16 +127,18 @@ namespace ClipCfgMan
                     return false;
                 }
 
-                // The XPath selects the text node, so Value is the version string itself.
+                // The XPath selects the text node, so Value is the version string itself and the
+                // install attributes sit on its parent, the Version element.
                 this.ClipVersion = clipVersionNode.Value;
-                XmlNode clipInstallMethodAttNode = clipVersionNode.SelectSingleNode("@" + clipInstallMethodAttName);
+                XmlNode clipVersionElement = clipVersionNode.ParentNode;
+                XmlNode clipInstallMethodAttNode = clipVersionElement.SelectSingleNode("@" + clipInstallMethodAttName);
                 if (clipInstallMethodAttNode != null)
                 {
                     this.ClipInstallmethod = clipInstallMethodAttNode.Value;
-                    this.ClipInstallDate = clipVersionNode.SelectSingleNode("@" + clipInstallDateAttName).Value;
-                    this.ClipInstallLanguage = clipVersionNode.SelectSingleNode("@" + clipInstallLanguageAttName).Value;
-                    this.ClipInstallCountry = clipVersionNode.SelectSingleNode("@" + clipInstallCountryAttName).Value;
-                    this.ClipInstallShieldVersion = clipVersionNode.SelectSingleNode("@" + clipInstallShieldVersionAttName).Value;
+                    this.ClipInstallDate = clipVersionElement.SelectSingleNode("@" + clipInstallDateAttName).Value;
+                    this.ClipInstallLanguage = clipVersionElement.SelectSingleNode("@" + clipInstallLanguageAttName).Value;
+                    this.ClipInstallCountry = clipVersionElement.SelectSingleNode("@" + clipInstallCountryAttName).Value;
+                    this.ClipInstallShieldVersion = clipVersionElement.SelectSingleNode("@" + clipInstallShieldVersionAttName).Value;
                 }
             }
             catch (Exception exception)
@@ -186,12 +188,12 @@ namespace ClipCfgMan
                 ulong totalDiagSheetEntries = 0u;
                 try
                 {
+                    Dictionary<string, ulong> recordTypeCounts = new Dictionary<string, ulong>();
                     foreach(KeyValuePair<string, string> entry in diagSheetRecordsCounts)
                     {
                         string recordTypeName = string.Empty;
                         // Keys may carry a '#' suffix, and only the part before it becomes the
-                        // attribute name; two keys sharing that prefix produce a duplicate
-                        // attribute and end up in the catch.
+                        // attribute name; the counts of keys sharing that prefix are added up.
                         string[] tokens = entry.Key.Split('#');
                         if(0 < tokens.Length)
                         {
@@ -199,10 +201,17 @@ namespace ClipCfgMan
                         }
 
                         string recordCountString = entry.Value;
-                        // A non-numeric or negative count throws here, and the catch drops Total
-                        // and any remaining entries, leaving a comment instead.
-                        totalDiagSheetEntries += Convert.ToUInt64(recordCountString);
-                        writer.WriteAttributeString(recordTypeName, recordCountString);
+                        // A non-numeric or negative count throws here, and the catch drops all the
+                        // counts and Total, leaving a comment instead.
+                        ulong recordCount = Convert.ToUInt64(recordCountString);
+                        totalDiagSheetEntries += recordCount;
+                        ulong previousCount;
+                        recordTypeCounts.TryGetValue(recordTypeName, out previousCount);
+                        recordTypeCounts[recordTypeName] = previousCount + recordCount;
+                    }
+                    foreach (KeyValuePair<string, ulong> recordType in recordTypeCounts)
+                    {
+                        writer.WriteAttributeString(recordType.Key, Convert.ToString(recordType.Value));
                     }
                     writer.WriteAttributeString(diagSheetsTotalAttName, Convert.ToString(totalDiagSheetEntries));
                 }

@@ -66,9 +66,11 @@ namespace ClipCfgMan
                     startInfo.WindowStyle = ProcessWindowStyle.Hidden;
                     startInfo.UseShellExecute = false;
 
-                    // The batch is run only for its side effects; its output is redirected but
-                    // never read, and WaitForExit blocks until it ends.
+                    // The batch is run only for its side effects; its output is read and dropped
+                    // so that it never blocks on a full pipe, and WaitForExit blocks until it ends.
                     Process p = Process.Start(startInfo);
+                    p.BeginOutputReadLine();
+                    p.BeginErrorReadLine();
                     p.WaitForExit();
                 }
                 catch (Exception e)
@@ -263,11 +265,11 @@ namespace ClipCfgMan
                 return false;
             }
 
+            OdbcConnection DatabaseConnection = new OdbcConnection();
             try
             {
                 /// See this to install the driver https://support.microsoft.com/en-us/kb/239114
  
-                OdbcConnection DatabaseConnection = new OdbcConnection();
                 DatabaseConnection.ConnectionString = "Driver={Microsoft Access Driver (*.mdb)};Mode=Read;DBQ=" + diagSheetMDBPath;
                 DatabaseConnection.Open();
 
@@ -297,12 +299,12 @@ namespace ClipCfgMan
 
                 // Records in state 'Sent#1196' are treated as sent; every other state, including
                 // NULL, counts as unsent here.
-                OdbcCommand dbcmd_mux = new OdbcCommand("SELECT count(*) FROM DiagnosticSheetRecords WHERE FileName LIKE '%_MUX_%' AND NOT( State = 'Sent#1196' );", DatabaseConnection);
+                OdbcCommand dbcmd_mux = new OdbcCommand("SELECT count(*) FROM DiagnosticSheetRecords WHERE FileName LIKE '%[_]MUX[_]%' AND NOT( State = 'Sent#1196' );", DatabaseConnection);
                 String count_unsent_mux = dbcmd_mux.ExecuteScalar().ToString();
                 cc.diagSheetRecordsCounts.Add("unsent_MUX", count_unsent_mux);
 
 
-                OdbcCommand dbcmd_fck = new OdbcCommand("SELECT count(*) FROM DiagnosticSheetRecords WHERE FileName LIKE '%_FCK_%' AND NOT( State = 'Sent#1196' );", DatabaseConnection);
+                OdbcCommand dbcmd_fck = new OdbcCommand("SELECT count(*) FROM DiagnosticSheetRecords WHERE FileName LIKE '%[_]FCK[_]%' AND NOT( State = 'Sent#1196' );", DatabaseConnection);
                 String count_unsent_fck = dbcmd_fck.ExecuteScalar().ToString();
                 cc.diagSheetRecordsCounts.Add("unsent_FCK", count_unsent_fck);
 
@@ -313,6 +315,7 @@ namespace ClipCfgMan
             catch (Exception e)
             {
                 Trace.WriteLine("Exception processing diagsheet mdb '" + diagSheetMDBPath + "': '" + e.Message + "'");
+                DatabaseConnection.Close();
                 return false;
             }
             return true;
@@ -539,7 +542,7 @@ namespace ClipCfgMan
                     string directoryPart = Path.GetDirectoryName(expandedFilePath);
                     if (!Path.IsPathRooted(directoryPart))
                     {
-                        directoryPart = Path.GetFullPath(directoryPart);
+                        directoryPart = Path.GetFullPath(Path.Combine(exeDir, directoryPart));
                     }
                     // When directoryPart is already rooted, Path.Combine returns it unchanged, and
                     // exeDir is ignored.

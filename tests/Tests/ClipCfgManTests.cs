@@ -61,7 +61,7 @@ public class ClipCfgManTests : IDisposable
             + "<applicationSettings><ClipCfgMan.Properties.Settings>"
             + "<setting name='RemoteServerUrl' serializeAs='String'><value>http://localhost:" + port + "/ClipConfiguration/</value></setting>"
             + "<setting name='maxDaysBetweenSaves' serializeAs='String'><value>" + maxDays + "</value></setting>"
-            + "<setting name='ParamsFiles' serializeAs='Xml'><value><ArrayOfString><string>Settings;" + m_params + "/*.xml</string><string>Data;" + m_params + "/*.dat;C</string></ArrayOfString></value></setting>"
+            + "<setting name='ParamsFiles' serializeAs='Xml'><value><ArrayOfString><string>Settings;" + m_params + "/*.xml</string><string>Data;" + m_params + "/*.dat;C</string><string>Local;local.xml</string></ArrayOfString></value></setting>"
             + "</ClipCfgMan.Properties.Settings></applicationSettings></configuration>");
     }
 
@@ -86,7 +86,9 @@ public class ClipCfgManTests : IDisposable
         start.EnvironmentVariables["allusersprofile"] = m_profile;
         start.EnvironmentVariables["WMI_DATA"] = Path.Combine(m_root, "wmi.xml");
         Process run = Process.Start(start);
-        run.WaitForExit();
+        bool exited = run.WaitForExit(60000);
+        if (!exited) run.Kill();
+        Assert.True(exited);
         log = File.ReadAllText(logPath);
         return run.ExitCode;
     }
@@ -211,6 +213,11 @@ public class ClipCfgManTests : IDisposable
         File.WriteAllText(Path.Combine(logs, "RPG_TRACE_005"), "not xml");
         File.WriteAllText(Path.Combine(m_params, "settings.xml"), "<?xml version='1.0'?><settings><port>COM3</port></settings>");
         File.WriteAllText(Path.Combine(m_params, "data.dat"), "compressed content");
+        File.WriteAllText(Path.Combine(m_bin, "local.xml"), "<local />");
+        string batch = Path.Combine(m_root, "CLIP_X91", "Lib", "Tools", "LogsZipper", "listApps.bat");
+        Directory.CreateDirectory(Path.GetDirectoryName(batch));
+        File.WriteAllText(batch, "#!/bin/sh\nhead -c 300000 /dev/zero\n");
+        Process.Start("chmod", "+x \"" + batch + "\"").WaitForExit();
         string log;
 
         Run("-CreateLCF", out log);
@@ -224,8 +231,29 @@ public class ClipCfgManTests : IDisposable
         Assert.Equal("1", counts.Attributes["Ambiguous_Ambiguous__Ambiguous"].Value);
         Assert.Equal("1", counts.Attributes["Orphan_Unknown__InvalidXML"].Value);
         Assert.Equal("COM3", lcf.SelectSingleNode("//ParamsFile[@logicalName='Settings']/settings/port").InnerText);
+        Assert.NotNull(lcf.SelectSingleNode("//ParamsFile[@logicalName='Local']/local"));
         XmlNode compressed = lcf.SelectSingleNode("//ParamsFile[@logicalName='Data' and @mode='C']");
         using (StreamReader reader = new StreamReader(new GZipStream(new MemoryStream(Convert.FromBase64String(compressed.InnerText)), CompressionMode.Decompress)))
             Assert.Equal("compressed content", reader.ReadToEnd());
+    }
+
+    [Fact]
+    public void TheLcfXmlReadsBackTheInstallDetailsAndSumsCountsOfOneRecordType()
+    {
+        ClipCfgMan.ClipConfiguration cc = new ClipCfgMan.ClipConfiguration { ClipVersion = "5.1.2.3", ClipInstallmethod = "Automatic", ClipInstallCountry = "FR" };
+        cc.diagSheetRecordsCounts.Add("Sent#1196", "3");
+        cc.diagSheetRecordsCounts.Add("Sent#1197", "4");
+        cc.diagSheetRecordsCounts.Add("NULL", "1");
+        XmlDocument xml = cc.ToXml();
+        ClipCfgMan.ClipConfiguration read = new ClipCfgMan.ClipConfiguration();
+
+        Assert.True(read.FromXML(xml.OuterXml));
+
+        Assert.Equal("Automatic", read.ClipInstallmethod);
+        Assert.Equal("FR", read.ClipInstallCountry);
+        XmlNode sheets = xml.SelectSingleNode("/ClipConfigurationFile/Clip/DiagSheets");
+        Assert.Equal("7", sheets.Attributes["Sent"].Value);
+        Assert.Equal("1", sheets.Attributes["NULL"].Value);
+        Assert.Equal("8", sheets.Attributes["Total"].Value);
     }
 }
