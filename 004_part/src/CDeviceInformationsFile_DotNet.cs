@@ -18,12 +18,13 @@ class CDeviceInformationsFile_DotNet
     }
 
     /// <summary>
-    /// Appends a root element; on a document that already has a root, AppendChild throws.
+    /// Empties the document, then appends a root element.
     /// </summary>
     private bool initEmptyDoc()
     {
         if(null == _Doc) return false;
         
+        _Doc.RemoveAll();
         _Doc.AppendChild( _Doc.CreateElement( s_DocRootName));
 
         return true;

@@ -65,6 +65,13 @@ public class DeviceInformationsTests
         string[] ids = new string[0];
         Assert.True(probes.getKnownIDs(ref ids));
         Assert.Empty(ids);
+
+        File.WriteAllText(path, "<ProbeInformations><Probe ProbeID='X' /></ProbeInformations>");
+        Assert.True(probes.open(path));
+        Assert.DoesNotContain("X", File.ReadAllText(path));
+        File.Delete(path);
+        Assert.True(probes.getKnownIDs(ref ids));
+        Assert.True(File.Exists(path));
     }
 
     [Fact]
