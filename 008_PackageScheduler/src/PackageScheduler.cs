@@ -55,6 +55,10 @@ namespace PackageScheduler
                     EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
                     return false;
                 }
+                finally
+                {
+                    st.Dispose();
+                }
             }
             catch (Exception ex)
             {
@@ -71,6 +75,8 @@ namespace PackageScheduler
         /// </summary>
         public static bool SchedulePackage(string appName, string package, string jobId, int minutes)
         {
+            ScheduledTasks st = null;
+            Task tsNewTask = null;
             try
             {
             try
@@ -88,9 +94,6 @@ namespace PackageScheduler
                 EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
                 return false;
             }
-
-            ScheduledTasks st;
-            Task tsNewTask;
                 
                     // Create a Task
                     st = new ScheduledTasks();
@@ -124,6 +127,7 @@ namespace PackageScheduler
                     {
                         string message = string.Format("Task name already exists : {0}", ae.Message);
                         EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
+                        st.Dispose();
                         return false;
                     }
                         // Now, we have the task we can set other properties
@@ -179,6 +183,8 @@ namespace PackageScheduler
             {
                 string message = "SchedulePackage Error: " + ex.Message + ", Source: " + ex.Source +" , Trace: " + ex.StackTrace;
                 EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
+                if (tsNewTask != null) tsNewTask.Close();
+                if (st != null) st.Dispose();
                 return false;
             }
         }
@@ -236,6 +242,10 @@ namespace PackageScheduler
                     EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
                     return false;
                 }
+                finally
+                {
+                    st.Dispose();
+                }
             }
             catch (Exception ex)
             {
@@ -254,6 +264,8 @@ namespace PackageScheduler
         /// </summary>
         public static bool SchedulePackageOnce(string appName, string package, string jobId, int minutes)
         {
+            ScheduledTasks st = null;
+            Task tsNewTask = null;
             try
             {
                 try
@@ -272,8 +284,6 @@ namespace PackageScheduler
                     return false;
                 }
 
-                ScheduledTasks st;
-                Task tsNewTask;
                 // Create a Task
                 st = new ScheduledTasks();
                 try
@@ -299,6 +309,7 @@ namespace PackageScheduler
                 {
                     string message = string.Format("Task name already exists : {0}", ae.Message);
                     EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
+                    st.Dispose();
                     return false;
                 }
                     // Now, we have the task we can set other properties
@@ -337,6 +348,8 @@ namespace PackageScheduler
             {
                 string message = "SchedulePackage Error: " + ex.Message + ", Source: " + ex.Source +" , Trace: " + ex.StackTrace;
                 EventLog.WriteEntry("Application", message, EventLogEntryType.Error);
+                if (tsNewTask != null) tsNewTask.Close();
+                if (st != null) st.Dispose();
                 return false;
             }
         }
@@ -389,8 +402,7 @@ namespace PackageScheduler
                 File.Copy(packageName, destFileName);
                 // The task gets only the file name, not its full path, together with the job id
                 // taken from the folder name.
-                SchedulePackageOnce(xmsPackageAgentPath, packageFile, jobId, startMinutes);
-                return true;
+                return SchedulePackageOnce(xmsPackageAgentPath, packageFile, jobId, startMinutes);
             }
             catch (Exception ex)
             {

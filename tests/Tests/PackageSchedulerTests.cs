@@ -72,6 +72,10 @@ public class PackageSchedulerTests
         Assert.False(Scheduler.SchedulePackage("agent.exe", "new.pak", "7", 30));
         Assert.False(Scheduler.SchedulePackageOnce("agent.exe", "new.pak", "7", 30));
         Assert.False(Scheduler.DeleteScheduledPackageTask("report"));
+        string root = Path.Combine(Path.GetTempPath(), "xms-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(Path.Combine(root, "42"));
+        File.WriteAllText(Path.Combine(root, "42", "new.pak"), "package");
+        Assert.False(Scheduler.ScheduleXmsPackageOnce(root.Replace('/', '\\'), root.Replace('/', '\\') + "\\42\\new.pak", 5));
         Assert.Equal(new[] { "report.job" }, Directory.GetFiles(m_tasks).Select(Path.GetFileName));
         string log = Path.Combine(Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length), "Application");
         Assert.True(Directory.GetFiles(log, "*.log").Count(f => File.ReadAllText(f).Contains("Task Scheduler Service is not running")) >= 4);
