@@ -77,10 +77,11 @@ namespace RENTADEX.Logging {
                 if (!EventLog.Exists(logName) || !EventLog.SourceExists(applicationName))
                     EventLog.CreateEventSource(applicationName, logName);
 
-                EventLog EL = new EventLog(logName) { Source = applicationName };
-                // Every entry written through this method carries event id 1.
-                EL.WriteEntry(eventText, eventType, 1);
-                EL.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 0);
+                using (EventLog EL = new EventLog(logName) { Source = applicationName }) {
+                    // Every entry written through this method carries event id 1.
+                    EL.WriteEntry(eventText, eventType, 1);
+                    EL.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 0);
+                }
             } catch (System.Exception ex) {
                 // Only the exception's message is kept here; the event text itself is lost. An
                 // exception thrown while appending to the file is not caught here and reaches the
@@ -155,9 +156,10 @@ namespace RENTADEX.Logging {
                 if (!EventLog.Exists(logName) || !EventLog.SourceExists(applicationName))
                     EventLog.CreateEventSource(applicationName, logName);
 
-                EventLog EL = new EventLog(logName) { Source = applicationName };
-                EL.WriteEntry(eventText, eventType, eventId);
-                EL.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 0);
+                using (EventLog EL = new EventLog(logName) { Source = applicationName }) {
+                    EL.WriteEntry(eventText, eventType, eventId);
+                    EL.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 0);
+                }
             } catch (System.Exception ex) {
                 LogToFile(ex.Message);
             }

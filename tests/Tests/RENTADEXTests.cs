@@ -23,10 +23,11 @@ public class RENTADEXTests
     {
         string key = "currentuser\\Software\\RENTADEXTests\\" + Guid.NewGuid().ToString("N") + "\\Port";
 
-        RegistryHelper.SetValue(key, "COM3");
+        RegistryHelper.SetValue(key.Replace("currentuser", "HKCU"), "COM3");
 
         Assert.Equal("COM3", RegistryHelper.GetValue(key));
         Assert.Equal("COM3", RegistryHelper.GetValue(key.Replace("currentuser", "HKLU")));
+        Assert.Equal("COM3", RegistryHelper.GetValue(key.Replace("currentuser", "HKEY_CURRENT_USER")));
     }
 
     [Fact]
@@ -35,7 +36,7 @@ public class RENTADEXTests
         RegistryHelper.SetValue("hklu\\Software\\RENTADEXTests\\Kept\\Port", "COM4");
 
         Assert.Null(RegistryHelper.GetValue("hklu\\Port"));
-        Assert.Null(RegistryHelper.GetValue("hkcu\\Software\\RENTADEXTests\\Kept\\Port"));
+        Assert.Null(RegistryHelper.GetValue("hkxx\\Software\\RENTADEXTests\\Kept\\Port"));
         Assert.Null(RegistryHelper.GetValue("no-backslash"));
     }
 

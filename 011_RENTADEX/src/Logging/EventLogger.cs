@@ -110,10 +110,12 @@ namespace RENTADEX.Logging
                 if (!EventLog.Exists(logName) || !EventLog.SourceExists(applicationName))
                     EventLog.CreateEventSource(applicationName, logName);
 
-                EventLog myLog = new EventLog(logName);
-                myLog.Source = applicationName;
-                // Every entry uses event ID 1.
-                myLog.WriteEntry(eventText, eventType, 1);
+                using (EventLog myLog = new EventLog(logName))
+                {
+                    myLog.Source = applicationName;
+                    // Every entry uses event ID 1.
+                    myLog.WriteEntry(eventText, eventType, 1);
+                }
             }
             catch (Exception e)
             {

@@ -41,6 +41,8 @@ namespace RENTADEX.Utility
                 {
                     case "currentuser":
                     case "hkey_currentuser":
+                    case "hkey_current_user":
+                    case "hkcu":
                     case "hklu":
                         rk = Registry.CurrentUser.OpenSubKey(subDirectory);
                         break;
@@ -54,6 +56,7 @@ namespace RENTADEX.Utility
                 if (rk != null)
                 {
                     iReturnValue = rk.GetValue(keyName, null);
+                    rk.Close();
                 }
             }
             catch
@@ -89,6 +92,8 @@ namespace RENTADEX.Utility
                 {
                     case "currentuser":
                     case "hkey_currentuser":
+                    case "hkey_current_user":
+                    case "hkcu":
                     case "hklu":
                         rk = Registry.CurrentUser.OpenSubKey(subDirectory, true);
 
@@ -96,7 +101,7 @@ namespace RENTADEX.Utility
                         // reopened for writing.
                         if (rk == null)
                         {
-                            rk = Registry.CurrentUser.CreateSubKey(subDirectory);
+                            Registry.CurrentUser.CreateSubKey(subDirectory).Close();
                             rk = Registry.CurrentUser.OpenSubKey(subDirectory, true);
                         }
                         break;
@@ -108,7 +113,7 @@ namespace RENTADEX.Utility
 
                         if (rk == null)
                         {
-                            rk = Registry.LocalMachine.CreateSubKey(subDirectory);
+                            Registry.LocalMachine.CreateSubKey(subDirectory).Close();
                             rk = Registry.LocalMachine.OpenSubKey(subDirectory, true);
                         }
                         break;
@@ -119,6 +124,7 @@ namespace RENTADEX.Utility
                     // The registry value kind follows the runtime type of value; for example, an
                     // int is stored as a DWORD and a string as a string.
                     rk.SetValue(keyName, value);
+                    rk.Close();
                 }
             }
             catch
