@@ -64,6 +64,8 @@ namespace StatusNotification
             if (!TextTranslator.Instance.getLanguageTranslations(m_strLanguage) || m_strAlertType == "")
             {
                 CLIPStatusNotification.LogMessageToFile("[AlertMessageDialogBox::build()] Error in building the dialog box. Error message box will be displayed.");
+                errorMessageBox();
+                return false;
             }
 
             // Reads the translations loaded by getLanguageTranslations above, so it must come

@@ -36,7 +36,7 @@ namespace StatusNotification
                 m_dtObsolescenceDate = parseDate(args[6]),
                 m_dtEndOfRentalDate = parseDate(args[7])
             };
-            dialog.build();
+            if (!dialog.build()) return 1;
             dialog.VisibleChanged += (sender, e) => { if (!dialog.Visible) Application.ExitThread(); };
             dialog.showAlertMessageDialogBox();
             Application.Run();

@@ -94,14 +94,20 @@ public class AlertMessageDialogBoxTests
     }
 
     [Fact]
-    public void AnUnknownLanguageIsLoggedAndShowsTheKeys()
+    public void AnUnknownLanguageIsLoggedAndShowsTheErrorBoxInstead()
     {
-        AlertMessageDialogBox dialog = Build("A1", "Klingon", null, null, null);
+        AlertMessageDialogBox dialog = new AlertMessageDialogBox { m_strAlertType = "A1", m_strLanguage = "Klingon" };
+        bool shown = false;
+        Timer close = new Timer { Interval = 200 };
+        close.Tick += (sender, e) => { foreach (Form form in Application.OpenForms) if (form.Text == "Critical Warning") { shown = true; form.Close(); break; } };
+        close.Start();
 
-        Assert.Equal("H1", Find(dialog, "lblTitle1").Text);
+        Assert.False(dialog.build());
+
+        close.Stop();
+        Assert.True(shown);
         string log = File.ReadAllText(Path.GetFullPath("../../Data/User/Logs/LogStatusNotification.txt"));
         Assert.Contains("The language 'Klingon' is not in the translation file", log);
         Assert.Contains("Error in building the dialog box", log);
-        dialog.hideAlertMessageDialogBox();
     }
 }
