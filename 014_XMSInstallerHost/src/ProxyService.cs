@@ -18,11 +18,12 @@ namespace XMSInstallerHost
                 // Execeute install.bat.
                 Process process = new Process();
                 process.StartInfo.FileName = dir + "\\install.bat";
-                process.StartInfo.Arguments = string.Format("{0} {1}", dir, "INSTALL");
+                process.StartInfo.Arguments = string.Format("\"{0}\" {1}", dir, "INSTALL");
                 process.StartInfo.UseShellExecute = false;
                 process.StartInfo.Verb = "runas";
                 process.StartInfo.CreateNoWindow = false;
                 process.Start();
+                process.Dispose();
 
                 EventLog.WriteEntry(Program.eventLogSource, DateTime.Now.ToString("MM /dd/yyyy hh:mm:ss.fff tt") + "  Process Start.  ", EventLogEntryType.Information);
             }

@@ -16,6 +16,7 @@ namespace XMSInstallerHost
                 if (registryKey != null)
                 {
                     EventLog.WriteEntry(Program.eventLogSource, DateTime.Now.ToString("MM/dd/yyyy hh:mm:ss.fff tt") + "Registry deleted. " + key, EventLogEntryType.Information);
+                    registryKey.Close();
                     Registry.LocalMachine.DeleteSubKey(key);
                     return true;
                 }
@@ -71,6 +72,8 @@ namespace XMSInstallerHost
                             EventLog.WriteEntry(Program.eventLogSource, "hkey_currentuser", EventLogEntryType.Information);
                             goto case "hklu";
                         }
+                    case "hkey_current_user":
+                    case "hkcu":
                     case "hklu":
                         {
                             key = Registry.CurrentUser.OpenSubKey(subKeyStr);
@@ -86,6 +89,7 @@ namespace XMSInstallerHost
                 if (key != null)
                 {
                     registryValue = key.GetValue(valueStr, null);
+                    key.Close();
                 }
                 return registryValue;
             }
@@ -128,7 +132,7 @@ namespace XMSInstallerHost
                             key = Registry.LocalMachine.OpenSubKey(subKeyStr, true);
                             if (key == null)
                             {
-                                Registry.LocalMachine.CreateSubKey(subKeyStr);
+                                Registry.LocalMachine.CreateSubKey(subKeyStr).Close();
                                 key = Registry.LocalMachine.OpenSubKey(subKeyStr, true);
                             }
                             break;
@@ -143,13 +147,15 @@ namespace XMSInstallerHost
                             EventLog.WriteEntry(Program.eventLogSource, "hkey_currentuser", EventLogEntryType.Information);
                             goto case "hklu";
                         }
+                    case "hkey_current_user":
+                    case "hkcu":
                     case "hklu":
                         {
                             EventLog.WriteEntry(Program.eventLogSource, "hklu", EventLogEntryType.Information);
                             key = Registry.CurrentUser.OpenSubKey(subKeyStr, true);
                             if (key == null)
                             {
-                                Registry.CurrentUser.CreateSubKey(subKeyStr);
+                                Registry.CurrentUser.CreateSubKey(subKeyStr).Close();
                                 key = Registry.CurrentUser.OpenSubKey(subKeyStr, true);
                             }
                             break;
@@ -162,11 +168,15 @@ namespace XMSInstallerHost
                 }
 
                 if (key != null)
+                {
                     key.SetValue(valueStr, value, registryValueKind);
+                    key.Close();
+                }
             }
             catch (Exception e)
             {
                 EventLog.WriteEntry(Program.eventLogSource, e.ToString(), EventLogEntryType.Error);
+                throw;
             }
         }
     }

@@ -1,7 +1,10 @@
 using System;
+using System.Diagnostics;
+using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.ServiceModel;
+using System.Threading;
 using Microsoft.Win32;
 using XMSCustomBootStrapper.RegistryService;
 using XMSInstallerHost;
@@ -30,11 +33,32 @@ public class RegistryServiceTests
             Assert.Equal(42, client.GetValue("hklm\\" + subKey + "\\Count"));
             Assert.Null(client.GetValue("hklm\\" + subKey + "\\Missing"));
             Assert.Null(client.GetValue("hkcu\\" + subKey + "\\Name"));
+            client.SetValue("HKEY_CURRENT_USER\\" + subKey + "\\Name", "user", RegistryValueKind.String);
+            Assert.Equal("user", client.GetValue("hkcu\\" + subKey + "\\Name"));
+            Assert.Throws<FaultException>(() => client.SetValue("no-backslash", "value", RegistryValueKind.String));
 
             Assert.True(client.DeleteRegistry(subKey));
             Assert.False(client.DeleteRegistry(subKey));
             Assert.Null(client.GetValue("hklm\\" + subKey + "\\Name"));
             client.Close();
         }
+    }
+
+    [Fact]
+    public void TheHostRunsInstallBatWithItsFolderAsOneArgument()
+    {
+        string bin = Path.Combine(Path.GetTempPath(), "xms host " + Guid.NewGuid().ToString("N"), "bin");
+        Directory.CreateDirectory(bin);
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "XMSInstallerHost.exe"), Path.Combine(bin, "XMSInstallerHost.exe"));
+        File.WriteAllText(Path.Combine(bin, "install.bat"), "#!/bin/sh\necho \"$2\" > \"$1/installed\"\n");
+        Process.Start("chmod", "+x \"" + Path.Combine(bin, "install.bat") + "\"").WaitForExit();
+
+        Process host = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(bin, "XMSInstallerHost.exe") + "\"") { UseShellExecute = false, RedirectStandardInput = true });
+        host.StandardInput.Close();
+        Assert.True(host.WaitForExit(30000));
+
+        string installed = Path.Combine(bin, "installed");
+        for (int i = 0; i < 50 && !File.Exists(installed); i++) Thread.Sleep(100);
+        Assert.Equal("INSTALL", File.ReadAllText(installed).Trim());
     }
 }
