@@ -233,6 +233,7 @@ Public Class ZipVehicleLogs
                     ZipContent.Add(CurrentLog)
                 End If
             Loop
+            cmd.Dispose()
         Next
 
         ' lets order by date
@@ -264,7 +265,7 @@ Public Class ZipVehicleLogs
             maxArchive = ResortedZipContent.Count ' foreach archive present try to find the oldest files to delete
             total = 0
             iLogfile = 0
-            ' Overwritten each run. It records every archive and path a delete was issued for.
+            ' Overwritten each run. It records every archive and path whose delete succeeded.
             ListFile = New StreamWriter(ListFileFolder & "\ListFile.txt")
 
             ' Deletes oldest entries until at least MaxLogSize bytes are counted or the list ends.
@@ -305,7 +306,12 @@ Public Class ZipVehicleLogs
 
 
                 ' šGarder les noms de fichier/pach pour les ajouter Ž la liste lorsque le rŽesultat est valid    PB --> sur BootupVMDebug.log
-                ListFile.WriteLine(ArchiveName & " : " & ResortedZipContent(iLogfile).LogPath)
+                If cmd.ExitCode = 0 Then
+                    ListFile.WriteLine(ArchiveName & " : " & ResortedZipContent(iLogfile).LogPath)
+                Else
+                    total = total - ResortedZipContent(iLogfile).LogSize
+                End If
+                cmd.Dispose()
                 iLogfile += 1
             End While
             ListFile.Close()
@@ -378,14 +384,15 @@ Public Class ZipVehicleLogs
                 LogStep("ZipLogs_Shown", "deleting folder " & LogDir)
 
                 Try
-                    ' Runs only after 7z has exited. -sdel has already removed the stored files,
-                    ' and this removes the remaining folder tree.
-                    System.IO.Directory.Delete(LogDir, True)
+                    ' Runs only after 7z has exited without error. -sdel has already removed the
+                    ' stored files, and this removes the remaining folder tree.
+                    If cmd.ExitCode = 0 Then System.IO.Directory.Delete(LogDir, True)
 
                 Catch ex As Exception
                     LogStep("ZipLogs_Shown", "Error : " & vbCrLf & vbCrLf & ex.ToString)
 
                 End Try
+                cmd.Dispose()
             End If
         Next
 
@@ -399,7 +406,8 @@ Public Class ZipVehicleLogs
     End Sub
 
     ''' <summary>
-    ''' Deletes every .7z in LogFolder whose listing has no line matching Regex_LogFile.
+    ''' Deletes every .7z in LogFolder that 7z lists without error and with no line matching
+    ''' Regex_LogFile.
     ''' </summary>
     Public Sub CleanZipFolders()
         ' ## CHECKS for empty archives
@@ -441,15 +449,17 @@ Public Class ZipVehicleLogs
                     count += 1
                 End If
             Loop
+            cmd.WaitForExit()
 
 
-            ' ### And delete archives with no file
+            ' ### And delete archives with no file, when they could be listed
 
-            If count = 0 Then
+            If count = 0 And cmd.ExitCode = 0 Then
                 LogStep("ZipLogs_Shown", "deleting file " & ArchiveFile & " is now empty, deleting ... ")
                 File.Delete(ArchiveFile)
 
             End If
+            cmd.Dispose()
         Next
     End Sub
 

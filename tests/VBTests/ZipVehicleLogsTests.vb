@@ -35,18 +35,21 @@ Public Class ZipVehicleLogsTests
         Assert.False(regex.splitRegex(CRegexMatching.TRegexpType.Regex_LogFile, "2026-12-16 02:19:48                  12345           10  1 files", matches))
     End Sub
 
-    <Fact>
-    Public Sub TheFormZipsEachLogFolderAndDropsEmptiedArchives()
-        Dim root As String = Path.Combine(Path.GetTempPath(), "zip-" & Guid.NewGuid().ToString("N"))
-        Dim logs As String = Path.Combine(root, "user", "Desktop", "clip_logs", "VehicleLogs")
+    ''' <summary>
+    ''' Lays out an installation under a new root: a 7z launcher that runs the given lines first,
+    ''' a log folder for each name and old.7z, an archive of old.log. Gives the program's start.
+    ''' </summary>
+    Private Shared Function Install(ByVal launcher As String, ByVal folders() As String, ByRef root As String, ByRef logs As String) As ProcessStartInfo
+        root = Path.Combine(Path.GetTempPath(), "zip-" & Guid.NewGuid().ToString("N"))
+        logs = Path.Combine(root, "user", "Desktop", "clip_logs", "VehicleLogs")
         Dim work As String = Path.Combine(root, "Apps", "Zip", "bin")
         Directory.CreateDirectory(Path.Combine(root, "External", "tools", "bin"))
         Directory.CreateDirectory(Path.Combine(root, "Data", "User", "Logs"))
         Directory.CreateDirectory(work)
-        File.WriteAllText(Path.Combine(root, "External", "tools", "bin", "7z.exe"), "#!/bin/bash" & vbLf & "exec 7z ""${@//\\//}""" & vbLf)
+        File.WriteAllText(Path.Combine(root, "External", "tools", "bin", "7z.exe"), "#!/bin/bash" & vbLf & launcher & vbLf & "exec 7z ""${@//\\//}""" & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(root, "External", "tools", "bin", "7z.exe")).WaitForExit()
         Process.Start("ln", "-s ../../../External/tools/bin/7z.exe '" & work & "/..\..\..\External\tools\bin\7z.exe'").WaitForExit()
-        For Each name As String In {"log1", "log2", "old"}
+        For Each name As String In folders.Concat({"old"})
             Directory.CreateDirectory(Path.Combine(logs, name))
             File.WriteAllText(Path.Combine(logs, name, name & ".log"), name)
         Next
@@ -55,6 +58,13 @@ Public Class ZipVehicleLogsTests
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ZipVehicleLogs.exe") & """") With {.UseShellExecute = False, .WorkingDirectory = work}
         start.EnvironmentVariables("USERPROFILE") = Path.Combine(root, "user")
         start.EnvironmentVariables("Temp") = root
+        Return start
+    End Function
+
+    <Fact>
+    Public Sub TheFormZipsEachLogFolderAndDropsEmptiedArchives()
+        Dim root As String = Nothing, logs As String = Nothing
+        Dim start As ProcessStartInfo = Install("", {"log1", "log2"}, root, logs)
 
         Dim run As Process = Process.Start(start)
 
@@ -66,5 +76,20 @@ Public Class ZipVehicleLogsTests
         Assert.Contains("zipping log1.7z", log)
         Assert.Contains("old.7z is now empty, deleting", log)
         Assert.Contains("End of treatment", log)
+    End Sub
+
+    <Fact>
+    Public Sub NoLogIsLostWhen7zFailsToDeleteToZipOrToList()
+        Dim root As String = Nothing, logs As String = Nothing
+        Dim start As ProcessStartInfo = Install("[ ""$1"" = d ] && exit 2", {"bad"}, root, logs)
+        File.WriteAllText(Path.Combine(logs, "bad.7z"), "damaged")
+
+        Dim run As Process = Process.Start(start)
+
+        Assert.True(run.WaitForExit(60000))
+        Assert.True(File.Exists(Path.Combine(logs, "bad", "bad.log")))
+        Assert.Equal("damaged", File.ReadAllText(Path.Combine(logs, "bad.7z")))
+        Assert.Contains(SevenZipList(Path.Combine(logs, "old.7z")), Function(l) l.EndsWith("old.log"))
+        Assert.DoesNotContain("old.log", File.ReadAllText(Path.Combine(root, "ListFile.txt")))
     End Sub
 End Class
