@@ -6,6 +6,7 @@ Partial Class Form_BarCodeConfig
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
+            RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf MyResolveEventHandler
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If

@@ -123,6 +123,7 @@ namespace SatisfactionSurvey
         /// <returns>true - only one instance was opened, false - more than one instance</returns>
         static bool IsSingleInstance()
         {
+            bool bCreatedNew;
             try
             {
                 // Try to open existing mutex.
@@ -135,10 +136,10 @@ namespace SatisfactionSurvey
             {
                 // The mutex is held in the static field so it stays owned for the life of the
                 // process. Any failure of OpenExisting, not only a missing mutex, leads to
-                // creating it.
-                _m = new Mutex(true, "SatisfactionSurvey");
+                // creating it; another instance that created it first leaves this one out.
+                _m = new Mutex(true, "SatisfactionSurvey", out bCreatedNew);
             }
-            return true;
+            return bCreatedNew;
         }
 
          

@@ -181,6 +181,10 @@ namespace SatisfactionSurvey
                     Program.LogMessageToFile("[TextTranslation::registryRead()] The registry key value for " + KeyName + " is null. Exception: " + e.Message);
                     return null;
                 }
+                finally
+                {
+                    sk1.Close();
+                }
              }
             catch (Exception e)
             {
