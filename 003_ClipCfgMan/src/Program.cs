@@ -21,7 +21,7 @@ namespace ClipCfgMan
 
                 // Only a single argument is recognised, so extra arguments turn both modes off and
                 // run a normal backup.
-                bool derivedMode = (1 == args.Length && "-CreateLCF" == args[0]);
+                bool derivedMode = (1 == args.Length && Constants.DerivedMode == args[0]);
                 Trace.WriteLine(string.Format("Derived mode is: {0}", derivedMode ? "ON" : "OFF"));
 
                 // Decrypt mode only writes a readable copy of the LCF and skips backup. A missing

@@ -619,10 +619,10 @@ namespace ClipCfgMan
                 getNetworkAdapterIpSettings(adapter, ips);
                 // Only addresses whose prefix and suffix are both manual are collected, so a
                 // non-empty address string means static IPs.
-                adapter.DhcpConfiguration = adapter.IpAddress.Length > 0 ? "Manual" : "Automatic";
-                adapter.DhcpConfigurationV6 = adapter.IpAddressV6.Length > 0 ? "Manual" : "Automatic";
-                adapter.DnsConfiguration = getIsDnsManual(networkGUID, false) ? "Manual" : "Automatic";
-                adapter.DnsConfigurationV6 = getIsDnsManual(networkGUID, true) ? "Manual" : "Automatic";
+                adapter.DhcpConfiguration = adapter.IpAddress.Length > 0 ? Constants.Manual : Constants.Automatic;
+                adapter.DhcpConfigurationV6 = adapter.IpAddressV6.Length > 0 ? Constants.Manual : Constants.Automatic;
+                adapter.DnsConfiguration = getIsDnsManual(networkGUID, false) ? Constants.Manual : Constants.Automatic;
+                adapter.DnsConfigurationV6 = getIsDnsManual(networkGUID, true) ? Constants.Manual : Constants.Automatic;
 
                 bool isValidAdapter = false;
                 //Windows 7 and above
@@ -936,7 +936,7 @@ namespace ClipCfgMan
             cc.NetworkConfigurations.ConfigurationScriptAddress = o.ToString();
 
             o = Registry.GetValue(internet_setting_key, "ProxyEnable", "");
-            cc.NetworkConfigurations.UseProxyForNetworkConnection = o.ToString().Equals("1") ? "Yes" : "No";
+            cc.NetworkConfigurations.UseProxyForNetworkConnection = o.ToString().Equals("1") ? Constants.Yes : Constants.No;
 
             o = Registry.GetValue(internet_setting_key, "ProxyServer", "");
             cc.NetworkConfigurations.ProxyAddresses = o.ToString();
@@ -944,7 +944,7 @@ namespace ClipCfgMan
             o = Registry.GetValue(internet_setting_key, "ProxyOverride", "");
             // A substring test for "local", so the "<local>" entry in the override list makes this
             // "Yes".
-            cc.NetworkConfigurations.DontUseProxyForLocalConnection = o.ToString().Contains("local") ? "Yes" : "No";
+            cc.NetworkConfigurations.DontUseProxyForLocalConnection = o.ToString().Contains("local") ? Constants.Yes : Constants.No;
             
         }
 

@@ -40,7 +40,7 @@ namespace ClipCfgMan
                 client.UseDefaultCredentials = true;
                 client.Proxy = proxy;
                 NameValueCollection reqparm = new NameValueCollection();
-                reqparm.Add("xml", xmlString);
+                reqparm.Add(Constants.RequestKeyName, xmlString);
                 byte[] responseBytes = new byte[0];
                 try
                 {
@@ -62,9 +62,9 @@ namespace ClipCfgMan
                     Trace.WriteLine("Response is invalid");
                     return false;
                 }
-                string result = XmlHelper.readXmlValue(responseStr, "/ClipConfigurationCommitResponse/Result/text()");
+                string result = XmlHelper.readXmlValue(responseStr, Constants.responseResultXPath);
                 Trace.WriteLine("Received response has value " + result);
-                if (0 == "SUCCESS".CompareTo(result))
+                if (0 == Constants.ResponseResultSuccess.CompareTo(result))
                 {
                     return true;
                 }
