@@ -30,19 +30,19 @@ namespace ClipCfgMan
                 if (System.IO.File.Exists(Constants.lcfFilePath))
                 {
                     Trace.WriteLine("LCF found. Loading content...");
-                    string encryptedLcf = "";
+                    string decryptedLcf = "";
                     // A plain-text LCF is still accepted, so a file that cannot be decrypted is
                     // read as-is before being judged unusable.
                     try
                     {
-                        encryptedLcf = FileCrypt.Decrypt(Constants.lcfFilePath);
+                        decryptedLcf = FileCrypt.Decrypt(Constants.lcfFilePath);
                     }
                     catch (Exception)
                     {
                         Trace.WriteLine("WARNING: failed to decrypt LCF. Trying to load it as unencrypted file...");
                         try
                         {
-                            encryptedLcf = File.ReadAllText(Constants.lcfFilePath);
+                            decryptedLcf = File.ReadAllText(Constants.lcfFilePath);
                         }
                         catch (Exception)
                         {
@@ -52,7 +52,7 @@ namespace ClipCfgMan
                     
                     // An empty string from both failed reads also lands here and is treated like
                     // an invalid file.
-                    if (false == lcf.FromXML(encryptedLcf))
+                    if (false == lcf.FromXML(decryptedLcf))
                     {
                         Trace.WriteLine("WARNING: failed to load the existing LCF file. Ignored as not existing");
                         try
@@ -179,15 +179,15 @@ namespace ClipCfgMan
             DateTime lcfDateTime = File.GetLastWriteTimeUtc(Constants.lcfFilePath);
             DateTime currentDateTime = DateTime.UtcNow;
             double elapsedDays = (currentDateTime - lcfDateTime).TotalDays;
-            string string1 = string.Format("app.config maxDaysBetweenSaves is {0} and last save is {1} days old", daysCount, elapsedDays);
+            string ageMessage = string.Format("app.config maxDaysBetweenSaves is {0} and last save is {1} days old", daysCount, elapsedDays);
             if (elapsedDays >= daysCount)
             {
-                Trace.WriteLine(string1 + ": need to refresh");
+                Trace.WriteLine(ageMessage + ": need to refresh");
                 return true;
             }
             else
             {
-                Trace.WriteLine(string1 + ": up to date");
+                Trace.WriteLine(ageMessage + ": up to date");
                 return false;
             }
         }
@@ -253,10 +253,10 @@ namespace ClipCfgMan
             }
 
             string numericalPart = strTokens[0];
-            foreach (var semgent in numericalPart.Split('.'))
+            foreach (var segment in numericalPart.Split('.'))
             {
                 int value = 0;
-                if (false == int.TryParse(semgent, out value))
+                if (false == int.TryParse(segment, out value))
                 {
                     Trace.WriteLine("Bad segment in version string: " + version);
                     // A bad segment still adds 0, which keeps the count intact so the four-segment

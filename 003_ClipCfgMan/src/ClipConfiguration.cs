@@ -17,7 +17,7 @@ namespace ClipCfgMan
 
         //CLIP
         public string ClipVersion = string.Empty;
-        public string ClipInstallmethod = string.Empty;
+        public string ClipInstallMethod = string.Empty;
         public string ClipInstallDate = string.Empty;
         public string ClipInstallShieldVersion = string.Empty;
         public string ClipInstallLanguage = string.Empty;
@@ -134,7 +134,7 @@ namespace ClipCfgMan
                 XmlNode clipInstallMethodAttNode = clipVersionElement.SelectSingleNode("@" + clipInstallMethodAttName);
                 if (clipInstallMethodAttNode != null)
                 {
-                    this.ClipInstallmethod = clipInstallMethodAttNode.Value;
+                    this.ClipInstallMethod = clipInstallMethodAttNode.Value;
                     this.ClipInstallDate = clipVersionElement.SelectSingleNode("@" + clipInstallDateAttName).Value;
                     this.ClipInstallLanguage = clipVersionElement.SelectSingleNode("@" + clipInstallLanguageAttName).Value;
                     this.ClipInstallCountry = clipVersionElement.SelectSingleNode("@" + clipInstallCountryAttName).Value;
@@ -173,7 +173,7 @@ namespace ClipCfgMan
                 //CLIP node
                 writer.WriteStartElement("Clip");
                 writer.WriteStartElement(clipVersionNodeName);
-                writer.WriteAttributeString(clipInstallMethodAttName, ClipInstallmethod);
+                writer.WriteAttributeString(clipInstallMethodAttName, ClipInstallMethod);
                 writer.WriteAttributeString(clipInstallDateAttName, ClipInstallDate);
                 writer.WriteAttributeString(clipInstallLanguageAttName, ClipInstallLanguage);
                 writer.WriteAttributeString(clipInstallCountryAttName, ClipInstallCountry);

@@ -85,9 +85,9 @@ namespace ClipCfgMan
 
 
 
-            string GotCFixedDrvPath = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(applicationFullPath), "..\\..\\..\\CLIP\\Data\\User\\FicheDiagV2\\DiagnosticSheetRecords.mdb"));
+            string diagSheetMdbPath = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(applicationFullPath), "..\\..\\..\\CLIP\\Data\\User\\FicheDiagV2\\DiagnosticSheetRecords.mdb"));
 
-            readDiagSheetsCount(GotCFixedDrvPath, cc);
+            readDiagSheetsCount(diagSheetMdbPath, cc);
 
             var paramFiles = readParamFilesFromConfiguration();
             foreach (KeyValuePair<string, string> p in paramFiles)
@@ -145,10 +145,10 @@ namespace ClipCfgMan
                 var rpgTraceFiles = new Dictionary<string, TRpgTraceFileInfo>();
                 foreach (var filePath in filePaths)
                 {
-                    string suffix = "";
+                    string prefix = "";
                     // getBaseName returns "" for a name with no "RPG_TRACE_", so any such files
                     // would all fall into one group keyed by "".
-                    string key = TRpgTraceFileInfo.getBaseName(filePath, ref suffix) ;  // The "key" for the dic item is the BaseName
+                    string key = TRpgTraceFileInfo.getBaseName(filePath, ref prefix) ;  // The "key" for the dic item is the BaseName
 
                     if (!rpgTraceFiles.ContainsKey(key))
                     {
@@ -478,7 +478,7 @@ namespace ClipCfgMan
             bool isSuccess = true;
 
             cc.ClipVersion = readClipVersion(
-                    out cc.ClipInstallmethod,
+                    out cc.ClipInstallMethod,
                     out cc.ClipInstallDate,
                     out cc.ClipInstallShieldVersion,
                     out cc.ClipInstallLanguage,
@@ -706,7 +706,7 @@ namespace ClipCfgMan
         private static bool getNetworkAdapterWmiSettingsWin7(ClipConfiguration.NetworkConfiguration.NetworkAdapter adapter, string adapterGUID)
         {
             // If no WMI adapter matches the GUID, the flag stays true and the adapter is rejected.
-            bool isValidAdapter = true;
+            bool skipAdapter = true;
             try
             {
                 ManagementObjectSearcher query = new ManagementObjectSearcher("SELECT * FROM CIM_NetworkAdapter");
@@ -716,10 +716,9 @@ namespace ClipCfgMan
                     // wrap it in braces or use another case.
                     if (mgtObject.Properties["GUID"].Value != null && mgtObject.Properties["GUID"].Value.ToString().ToLower().Contains(adapterGUID.ToLower()))
                     {
-                        // Despite its name, isValidAdapter true here means "reject": a match
-                        // starts as accepted (false), and any Microsoft, ROOT or "{" PNP ID, or
-                        // non-physical flag sets it true. The method returns its negation.
-                        isValidAdapter = false;
+                        // A match starts as accepted (false), and any Microsoft, ROOT or "{" PNP
+                        // ID, or non-physical flag sets it true. The method returns its negation.
+                        skipAdapter = false;
                         foreach (PropertyData prop in mgtObject.Properties)
                         {
                             if (prop.Value != null)
@@ -729,7 +728,7 @@ namespace ClipCfgMan
                                     case "Manufacturer":
                                         if (prop.Value.ToString().Equals("Microsoft"))
                                         {
-                                            isValidAdapter = true;//skipping adapters with Microsoft as manufacturer 
+                                            skipAdapter = true;//skipping adapters with Microsoft as manufacturer 
                                         }
                                         break;
 
@@ -747,7 +746,7 @@ namespace ClipCfgMan
                                     case "PNPDeviceID":
                                         if (prop.Value.ToString().StartsWith("ROOT") || prop.Value.ToString().StartsWith("{"))
                                         {
-                                            isValidAdapter = true;//skipping virtual adapters
+                                            skipAdapter = true;//skipping virtual adapters
                                         }
                                         adapter.PnpDeviceId = prop.Value.ToString();
                                         break;
@@ -755,20 +754,20 @@ namespace ClipCfgMan
                                     case "PhysicalAdapter":
                                         if (prop.Value.ToString().ToLower().Equals("false"))
                                         {
-                                            isValidAdapter = true;//skipping virtual adapters
+                                            skipAdapter = true;//skipping virtual adapters
                                         }
                                         break;
 
                                     default:
                                         break;
                                 }
-                                if (isValidAdapter)
+                                if (skipAdapter)
                                 {
                                     break;
                                 }
                             }
                         }
-                        if (isValidAdapter)
+                        if (skipAdapter)
                         {
                             break;
                         }
@@ -779,12 +778,12 @@ namespace ClipCfgMan
             {
                 Trace.WriteLine("ERROR reading wmi data for adapter " + adapter.CardName + ", exception: " + e.Message);
             }
-            return !isValidAdapter;
+            return !skipAdapter;
         }
 
         private static bool getNetworkAdapterWmiSettingsWinXP(ClipConfiguration.NetworkConfiguration.NetworkAdapter adapter, string adapterGUID)
         {
-            bool isValidAdapter = true;
+            bool skipAdapter = true;
             try
             {
                 // Backslashes and quotes are escaped so the GUID cannot break the WQL string
@@ -803,7 +802,7 @@ namespace ClipCfgMan
 
                 foreach (ManagementBaseObject mgtObject in query2.Get())
                 {
-                    isValidAdapter = false;
+                    skipAdapter = false;
                     foreach (PropertyData prop in mgtObject.Properties)
                     {
                         if (prop.Value != null)
@@ -813,7 +812,7 @@ namespace ClipCfgMan
                                 case "Manufacturer":
                                     if (prop.Value.ToString().Equals("Microsoft"))
                                     {
-                                        isValidAdapter = true;//skipping adapters with Microsoft as manufacturer 
+                                        skipAdapter = true;//skipping adapters with Microsoft as manufacturer 
                                     }
                                     break;
 
@@ -833,7 +832,7 @@ namespace ClipCfgMan
                                     // before PnpDeviceId is stored.
                                     if (prop.Value.ToString().StartsWith("ROOT") || prop.Value.ToString().StartsWith("{"))
                                     {
-                                        isValidAdapter = true;//skipping virtual adapters
+                                        skipAdapter = true;//skipping virtual adapters
                                         break;
                                     }
                                     adapter.PnpDeviceId = prop.Value.ToString();
@@ -842,19 +841,19 @@ namespace ClipCfgMan
                                 case "PhysicalAdapter":
                                     if (prop.Value.ToString().ToLower().Equals("false"))
                                     {
-                                        isValidAdapter = true;//skipping virtual adapters
+                                        skipAdapter = true;//skipping virtual adapters
                                     }
                                     break;
                                 default:
                                     break;
                             }
-                            if (isValidAdapter)
+                            if (skipAdapter)
                             {
                                 break;
                             }
                         }
                     }
-                    if (isValidAdapter)
+                    if (skipAdapter)
                     {
                         break;
                     }
@@ -865,7 +864,7 @@ namespace ClipCfgMan
             {
                 Trace.WriteLine("ERROR reading wmi data for adapter " + adapter.CardName + ", exception: " + e.Message);
             }
-            return !isValidAdapter;
+            return !skipAdapter;
         }
 
         private static uint SubnetToCIDR(IPAddress subnetAddress)
@@ -1052,9 +1051,9 @@ namespace ClipCfgMan
                 addFile(filePath);
             }
 
-            // If suffix is not empty, we have a file named "<suffix>_RPG_TRACE_<number>" , and the base name is everything from the "RPG_TRACE_" part.
+            // If prefix is not empty, we have a file named "<prefix>_RPG_TRACE_<number>" , and the base name is everything from the "RPG_TRACE_" part.
             // otherwhise the base name is the whole file name
-            public static string getBaseName(string filePath, ref string suffix)
+            public static string getBaseName(string filePath, ref string prefix)
             {
                 string fileName = Path.GetFileName(filePath);
                 int index = fileName.IndexOf(s_strRPG_TRACE);
@@ -1064,21 +1063,21 @@ namespace ClipCfgMan
                 }
                 if (0 < index)
                 {
-                    suffix = fileName.Substring(0, index);
+                    prefix = fileName.Substring(0, index);
                 }
                 else
                 {
-                    suffix = "" ;
+                    prefix = "" ;
                 }
 
                 return fileName.Substring(index);
             }
 
 
-            // file name pattern:  [<suffix>_]RPG_TRACE_<number>
+            // file name pattern:  [<prefix>_]RPG_TRACE_<number>
             public bool addFile(string filePath)
             {
-                // strip path and get the base and optional suffixes 
+                // strip path and get the base and optional prefixes 
 
                 string fullPath = Path.GetFullPath(filePath);
                 if (m_siblingsDic.ContainsKey(fullPath))
@@ -1087,10 +1086,10 @@ namespace ClipCfgMan
                     return false;
                 }
 
-                string suffix = "";
-                string baseName = getBaseName(fullPath, ref suffix);
+                string prefix = "";
+                string baseName = getBaseName(fullPath, ref prefix);
 
-                m_siblingsDic.Add(fullPath, suffix);
+                m_siblingsDic.Add(fullPath, prefix);
 
                 if (0 == m_baseName.Length)
                 {
@@ -1103,9 +1102,9 @@ namespace ClipCfgMan
                 }
 
 
-                if (0 == suffix.Length)
+                if (0 == prefix.Length)
                 {
-                    // first "empty" suffix is main file
+                    // first "empty" prefix is main file
                     if (0 == m_mainFile.Length)
                     {
                         m_mainFile = fullPath;
@@ -1117,13 +1116,13 @@ namespace ClipCfgMan
                 // the same prefix change nothing further.
                 if (0 == m_linkType.Length)
                 {
-                    m_linkType = suffix;
+                    m_linkType = prefix;
                     // The first prefixed file found replaces any unprefixed file as the main file,
                     // so the TYPE value is read from the prefixed file when one exists.
                     m_mainFile = fullPath;
                     return true;
                 }
-                else if (m_linkType != suffix)
+                else if (m_linkType != prefix)
                 {
                     // another AMBIGUOUS info! 
                     m_isAmbiguous = true;

@@ -240,7 +240,7 @@ public class ClipCfgManTests : IDisposable
     [Fact]
     public void TheLcfXmlReadsBackTheInstallDetailsAndSumsCountsOfOneRecordType()
     {
-        ClipCfgMan.ClipConfiguration cc = new ClipCfgMan.ClipConfiguration { ClipVersion = "5.1.2.3", ClipInstallmethod = "Automatic", ClipInstallCountry = "FR" };
+        ClipCfgMan.ClipConfiguration cc = new ClipCfgMan.ClipConfiguration { ClipVersion = "5.1.2.3", ClipInstallMethod = "Automatic", ClipInstallCountry = "FR" };
         cc.diagSheetRecordsCounts.Add("Sent#1196", "3");
         cc.diagSheetRecordsCounts.Add("Sent#1197", "4");
         cc.diagSheetRecordsCounts.Add("NULL", "1");
@@ -249,7 +249,7 @@ public class ClipCfgManTests : IDisposable
 
         Assert.True(read.FromXML(xml.OuterXml));
 
-        Assert.Equal("Automatic", read.ClipInstallmethod);
+        Assert.Equal("Automatic", read.ClipInstallMethod);
         Assert.Equal("FR", read.ClipInstallCountry);
         XmlNode sheets = xml.SelectSingleNode("/ClipConfigurationFile/Clip/DiagSheets");
         Assert.Equal("7", sheets.Attributes["Sent"].Value);
