@@ -216,13 +216,13 @@ class CDeviceInformationsFile_DotNet
                 _sFullPath = sFullPath;
                 
                 
-                //Delete illegal product entries
+                //Delete illegal probe entries
                 XmlNodeList probeNodes = _Doc.DocumentElement.SelectNodes( s_ProbeNodeName);
 
                 // The node list is a snapshot, so removing nodes while walking it skips none.
                 int nodeCount = probeNodes.Count;
 
-                System.String sProductName;
+                System.String sProbeName;
 
                 for(int nNode = 0; nNode < nodeCount; ++nNode)
                 {
@@ -231,10 +231,10 @@ class CDeviceInformationsFile_DotNet
 
                     // A Probe without ProbeName throws here, and the whole file is then replaced
                     // by an empty one.
-                    sProductName = nameAtt.Value;
+                    sProbeName = nameAtt.Value;
                     
                     // Only names that are already upper case are kept.
-                    if(sProductName != sProductName.ToUpper())
+                    if(sProbeName != sProbeName.ToUpper())
                     {
                         curNode.ParentNode.RemoveChild(curNode);
                     }
@@ -242,7 +242,7 @@ class CDeviceInformationsFile_DotNet
 
                 // Removes probes with empty ID and PIN but a non-empty name; probes without these
                 // attributes do not match.
-                XmlNodeList emptyProbeNodes = _Doc.DocumentElement.SelectNodes( "Probe[@" +
+                XmlNodeList emptyProbeNodes = _Doc.DocumentElement.SelectNodes( s_ProbeNodeName + "[@" +
                                                                                 s_ProbeIDAttName + 
                                                                                 " = '' and @" + 
                                                                                 s_ProbeNameAttName + 
@@ -312,11 +312,11 @@ class CDeviceInformationsFile_DotNet
     /// <summary>
     /// Reloads the file first, so every read also cleans and rewrites it.
     /// </summary>
-    public String getPinForName(String probeNameOrId)
+    public String getPinForName(String probeName)
     {
         if(!open( _sFullPath)) return null;
         
-        XmlNode pinAtt = getExistingPinAttributeForName( probeNameOrId);
+        XmlNode pinAtt = getExistingPinAttributeForName( probeName);
         
         if(null == pinAtt) return null;
         
@@ -392,7 +392,7 @@ class CDeviceInformationsFile_DotNet
         {
             for(nCurID = 0; nCurID < nodeCount; ++nCurID)
             {
-                curId =  ((XmlNode)( IdNodes.Item(nCurID))).Value;
+                curId =  IdNodes.Item(nCurID).Value;
 
                 arrIds[nCurID] = curId;
             }

@@ -12,10 +12,10 @@ class CWMIDotNet_DotNet
     {
         try
         {
-            ManagementClass baseBoard = new ManagementClass( className);
-            foreach(ManagementObject obj1 in baseBoard.GetInstances())
+            ManagementClass wmiClass = new ManagementClass( className);
+            foreach(ManagementObject instance in wmiClass.GetInstances())
             {
-                outVal = obj1.GetPropertyValue( propName).ToString().Trim();
+                outVal = instance.GetPropertyValue( propName).ToString().Trim();
                 return true;
             }
         }catch(Exception ){}
@@ -33,8 +33,8 @@ class CWMIDotNet_DotNet
         return getSinglePropFromClass("SerialNumber", "Win32_BIOS", ref rSerial);
     }
 
-    public bool getWin32_ComputerSystem__Model(ref string rSerial)
+    public bool getWin32_ComputerSystem__Model(ref string rModel)
     {
-        return getSinglePropFromClass("Model", "Win32_ComputerSystem", ref rSerial);
+        return getSinglePropFromClass("Model", "Win32_ComputerSystem", ref rModel);
     }
 }
