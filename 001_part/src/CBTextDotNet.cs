@@ -17,7 +17,7 @@ public partial class CBTextDotNet:IDisposable
 	{
 	}
 
-	protected virtual void Dispose(Boolean s)
+	protected virtual void Dispose(Boolean disposing)
 	{
 	}
 
