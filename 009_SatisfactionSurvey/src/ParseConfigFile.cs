@@ -173,11 +173,11 @@ namespace SatisfactionSurvey
         /// <summary>
         /// Get the supported language, mapped, from XML file
         /// </summary>
-        public bool getLanguage(string strNameLangugage, out string strMappedLanguage)
+        public bool getLanguage(string strNameLanguage, out string strMappedLanguage)
         {   
            Program.LogMessageToFile("[ManageConfigFile::getLanguage()] Method started");
            strMappedLanguage = "";
-           bool bRetVal = getConfigData("//SupportedLanguages//Language", strNameLangugage, out strMappedLanguage);
+           bool bRetVal = getConfigData("//SupportedLanguages//Language", strNameLanguage, out strMappedLanguage);
            if(!bRetVal || strMappedLanguage == "")
            {
                Program.LogMessageToFile("[ManageConfigFile::getLanguage()] The language is not supported in Survey Config File");
