@@ -11,9 +11,9 @@ namespace RENTADEX.Logging
     /// </summary>
     public static class EventLogger
     {
-        private static string zz_LogName = string.Empty;
-        private static string zz_ApplicationName = string.Empty;
-        private static string zz_LogFileName = string.Empty;
+        private static string _logName = string.Empty;
+        private static string _applicationName = string.Empty;
+        private static string _logFileName = string.Empty;
 
         /// <summary>
         /// Default Name of the log to use to write events to.
@@ -24,17 +24,17 @@ namespace RENTADEX.Logging
             {
                 // A missing setting leaves the field empty, so the configuration is queried again
                 // on every read until a non-empty value arrives.
-                if (zz_LogName == null || zz_LogName.Length == 0)
+                if (_logName == null || _logName.Length == 0)
                 {
                     LogName = RENTADEX.Configuration.AppSettingsBase.LogName;
-                    if (zz_LogName == null) LogName = string.Empty;
+                    if (_logName == null) LogName = string.Empty;
                 }
-                return zz_LogName;
+                return _logName;
             }
             set
             {
                 lock ("EventLogger_LogName")
-                    zz_LogName = value;
+                    _logName = value;
             }
         }
 
@@ -45,17 +45,17 @@ namespace RENTADEX.Logging
         {
             get
             {
-                if (zz_ApplicationName == null || zz_ApplicationName.Length == 0)
+                if (_applicationName == null || _applicationName.Length == 0)
                 {
                     ApplicationName = RENTADEX.Configuration.AppSettingsBase.ApplicationName;
-                    if (zz_ApplicationName == null) ApplicationName = string.Empty;
+                    if (_applicationName == null) ApplicationName = string.Empty;
                 }
-                return zz_ApplicationName;
+                return _applicationName;
             }
             set
             {
                 lock ("EventLogger_AppName")
-                    zz_ApplicationName = value;
+                    _applicationName = value;
             }
         }
 
@@ -66,17 +66,17 @@ namespace RENTADEX.Logging
         {
             get
             {
-                if (zz_LogFileName == null || zz_LogFileName.Length == 0)
+                if (_logFileName == null || _logFileName.Length == 0)
                 {
                     LogFileName = RENTADEX.Configuration.AppSettingsBase.LogFileName;
-                    if (zz_LogFileName == null) LogFileName = string.Empty;
+                    if (_logFileName == null) LogFileName = string.Empty;
                 }
-                return zz_LogFileName;
+                return _logFileName;
             }
             set
             {
                 lock ("EventLogger_LogFileName")
-                    zz_LogFileName = value;
+                    _logFileName = value;
             }
         }
 

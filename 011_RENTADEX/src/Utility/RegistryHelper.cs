@@ -12,7 +12,7 @@ namespace RENTADEX.Utility
     {
         public static object GetValue(string registryKeyName)
         {
-            object iReturnValue = null;
+            object oReturnValue = null;
 
             // Every failure, including denied access or a malformed path, returns null, just like
             // a missing value.
@@ -55,7 +55,7 @@ namespace RENTADEX.Utility
 
                 if (rk != null)
                 {
-                    iReturnValue = rk.GetValue(keyName, null);
+                    oReturnValue = rk.GetValue(keyName, null);
                     rk.Close();
                 }
             }
@@ -63,7 +63,7 @@ namespace RENTADEX.Utility
             {
             }
 
-            return iReturnValue;
+            return oReturnValue;
         }
 
 
