@@ -305,7 +305,7 @@ Public Class ZipVehicleLogs
                 Loop Until cmd.HasExited = True
 
 
-                ' šGarder les noms de fichier/pach pour les ajouter Ž la liste lorsque le rŽesultat est valid    PB --> sur BootupVMDebug.log
+                ' Garder les noms de fichier/path pour les ajouter à la liste lorsque le résultat est valide    PB --> sur BootupVMDebug.log
                 If cmd.ExitCode = 0 Then
                     ListFile.WriteLine(ArchiveName & " : " & ResortedZipContent(iLogfile).LogPath)
                 Else
@@ -325,10 +325,10 @@ Public Class ZipVehicleLogs
         Dim maxValue As Integer
         Dim LogDirs() As String = System.IO.Directory.GetDirectories(LogFolder)
         maxValue = LogDirs.Length
-        Dim iLOgFolder As Integer = 0
+        Dim iLogFolder As Integer = 0
         Text = "Compressing new logs ..."
         ZipProgressBar.Maximum = maxValue
-        ZipProgressBar.Value = iLOgFolder
+        ZipProgressBar.Value = iLogFolder
         Me.Refresh()
         My.Application.DoEvents()
 
@@ -364,9 +364,9 @@ Public Class ZipVehicleLogs
                         LogStep("ZipLogs_Shown", "ERROR !" & vbCrLf & output)
                     End If
                 End Try
-                iLOgFolder += 1
-                ZipProgressBar.Value = iLOgFolder
-                Text = "Compressing new logs, " & iLOgFolder.ToString & "/" & maxValue.ToString & " ..."
+                iLogFolder += 1
+                ZipProgressBar.Value = iLogFolder
+                Text = "Compressing new logs, " & iLogFolder.ToString & "/" & maxValue.ToString & " ..."
                 Me.Refresh()
                 My.Application.DoEvents()
 
