@@ -57,7 +57,7 @@ Public Class Form_BarCodeConfig
     End Sub
 
 
-    Private Sub TextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles edtCOMPort.TextChanged
+    Private Sub edtCOMPort_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles edtCOMPort.TextChanged
         ' Every keystroke is forwarded, including an empty box.
         _listener.COMPort = edtCOMPort.Text
     End Sub
@@ -112,8 +112,7 @@ Public Class Form_BarCodeConfig
                 Dim myAssembly As String = System.IO.Path.GetFullPath(s_AssemblyFolder + "\..\borneo\") + (args.Name.Substring(0, args.Name.IndexOf(",")) + ".dll")
                 ' The DLL is taken from a borneo folder that sits beside the assembly's own
                 ' folder, named after the part of args.Name before the first comma.
-                Dim myAssemblytest As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(myAssembly)
-                Return myAssemblytest
+                Return System.Reflection.Assembly.LoadFrom(myAssembly)
             End If
         Next
         ' Returning Nothing for an unreferenced name lets the runtime report its usual load
