@@ -432,7 +432,7 @@ class CDeviceInformationsFile_DotNet
     /// </summary>
     public bool isKnownProbeByID(String probeID)
     {
-        return (null == getExistingProbeNodeByID( probeID)) ? false : true;
+        return null != getExistingProbeNodeByID( probeID);
     }
         
 };
