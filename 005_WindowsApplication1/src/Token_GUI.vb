@@ -18,7 +18,7 @@ Public Class Token_GUI
 
     Dim NbrTokenDetected As Integer     'Used to know if a token was connected at the beginning
 
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Token_GUI_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' With no control box or border, the window has no close button.
         Me.ControlBox = False
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
