@@ -104,8 +104,7 @@ namespace PackageScheduler
                         // first so CreateTask does not fail on a duplicate name. A failure from
                         // that delete, such as when no task exists yet, is only logged and then
                         // ignored.
-                        string tn = package;
-                        tn = Path.GetFileNameWithoutExtension(tn);
+                        string tn = Path.GetFileNameWithoutExtension(package);
                         try
                         {
                             st.DeleteTask(tn);
@@ -288,8 +287,7 @@ namespace PackageScheduler
                 st = new ScheduledTasks();
                 try
                 {
-                    string tn = package;
-                    tn = Path.GetFileNameWithoutExtension(tn);
+                    string tn = Path.GetFileNameWithoutExtension(package);
                     try
                     {
                         st.DeleteTask(tn);
